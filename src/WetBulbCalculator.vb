@@ -1,0 +1,84 @@
+Public Class WetBulbCalculator
+    ''' <summary>
+    ''' Newton iteration on C, started from a guess weighted toward dew point. It stops when C is
+    ''' within 1e-4 of zero or after five updates, returning the last estimate either way.
+    ''' </summary>
+    Function WBTCalcu(ByVal temp As Single, ByVal rh As Single) As Single
+        'Reference: ASHRAE Fundamentals 1985 
+        'Convergence function and its derivative respect to the
+        'assumed temperature. The convergence function is the 
+        'nonlinear equation derived from the phychrometric relation
+        'function F(x)=0, and the derivative is F'(x)
+        'Variable
+        'Input: temp is the dry bulb temperature, in C
+        '       rh is the relative humidity, in percentage
+        'Output is the wet bulb temperature, in C
+        'The other parameters are:
+        'SatVPr:   saturation pressure at temp;
+        'VPrDP:    vapor pressure at dew point temperature;
+        'SatVPrTw: saturation pressure at wet bulb temp;
+        'DPTemp:   dow point temperature;
+        'VPr:      vapor pressure at given Relative Humidity;
+        'C:        value of convergence function;
+        'df:       value of the derivative of C;
+        'i:        the iteration counter
+        Dim VPrDP, C, df As Single
+        Dim i As Integer
+        Dim SatVPrTw, SatVPr, DPTemp, VPr, Tw1 As Single
+        SatVPr = satPrCalcu(temp)
+        DPTemp = DPCalcu(temp, rh)
+
+        SatVPr = SatVPr * 10              'Converting to millibar (hPa)
+        VPr = SatVPr * rh / 100          'Vapor pressure at given Relative Humidity
+        ' temp is ByVal, so this Kelvin value stays local.
+        temp = temp + 273.15            'Converting to Kelvin
+        DPTemp = DPTemp + 273.15        'Converting to Kelvin
+        ' Chord slope of vapour pressure between dew point and air temperature, in hPa per kelvin,
+        ' weighed against the psychrometric constant.
+        VPrDP = (SatVPr - VPr) / (temp - DPTemp)
+        Tw1 = (temp * 0.6439204 + DPTemp * VPrDP) / (0.6439204 + VPrDP)
+        'i is the iteration counter
+        'convergence criterion is |C| < 1.0e-4
+        i = 0
+        Do
+            SatVPrTw = satPrCalcu(Tw1 - 273.15)    'SatVPrTw is the saturation vapor pressure at the
+            SatVPrTw = SatVPrTw * 10        'assumed wbt
+            C = 0.6439204 * (temp - Tw1) - (SatVPrTw - VPr)
+            If C >= 0 Then
+                If C < 0.0001 Then Exit Do
+            Else
+                If C > -0.0001 Then Exit Do
+            End If
+            df = SatVPrTw * (0.009137902 - 6106.396 / (Tw1 * Tw1)) - 0.6439204    'df is the derivative of C
+            Tw1 = Tw1 - C / df
+            i = i + 1
+            If i > 4 Then Exit Do
+        Loop
+        Tw1 = Tw1 - 273.15        'Return Tw1 in Celsius
+        WBTCalcu = Tw1
+    End Function
+    Private Function DPCalcu(ByVal temp As Single, ByVal rh As Single) As Single
+        'Reference: ASHRAE Fundamentals 1985
+        'Calculate the dew point temperature by the definition of
+        'dew point: In dew point temperature Tdp, saturation pressure equals the vapor
+        'pressure at the given relative humidity.
+        'Using the ASHRAE saturation temperature function, 
+        'Psat=0.61121*exp[17.502*(temp)/(240.97+temp)]
+        'We can find the dew point temperature.
+        Dim SatVPr, VPr, DPTemp As Single
+        SatVPr = satPrCalcu(temp)
+        VPr = SatVPr * rh / 100.0                    ' Vapor pressure at given Relative Humidity
+        ' Inverse of satPrCalcu: at 100 percent humidity it returns temp. At 0 percent Log gives
+        ' -Infinity and the result is -240.97.
+        DPTemp = 240.97 / (17.502 / Math.Log(VPr / 0.611210) - 1)
+        DPCalcu = DPTemp
+    End Function
+    Private Function satPrCalcu(ByVal temp As Single) As Single
+        'Reference: ASHRAE Fundamentals 1985
+        'This function determines saturation vapor pressure
+        Dim SatVPr As Single
+        ' Result in kPa; 20 gives about 2.34.
+        SatVPr = 0.61121 * Math.Exp(17.502 * temp / (240.97 + temp))
+        satPrCalcu = SatVPr
+    End Function
+End Class
