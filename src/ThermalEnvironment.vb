@@ -375,6 +375,8 @@ Public Class ThermalEnvironment
             Loop Until (err1 < 0.1)
 
             m_SRkghr = CSng(SweatRate)     ' sweat rate
+            m_Tc = CSng(Sbar)     ' core temperature
+            pAir = Psatskin     ' ambient vapour pressure, read by fQbalError
 
             m_SweatEfficiency = CSng(Eskin / (2.43E+6 * (SweatRate / 3600.0)))
         End If
