@@ -378,7 +378,7 @@ Public Class ThermalEnvironment
             m_Tc = CSng(Sbar)     ' core temperature
             pAir = Psatskin     ' ambient vapour pressure, read by fQbalError
 
-            m_SweatEfficiency = CSng(Eskin / (2.43E+6 * (SweatRate / 3600.0)))
+            m_SweatEfficiency = CSng(Emaxnew * PsychrometricCalc.cStdSurfArea / (2.43E+6 * (SweatRate / 3600.0)))
         End If
         Return
     End Sub

@@ -15,6 +15,8 @@ Public Class ThermalEnvironmentTests
         Assert.Equal(141.0F, env.ThermalWorkLimit)
         Assert.Equal(0.92F, env.SweatRateKgPerHour)
         Assert.InRange(env.SkinTemperature, 35.48F, 35.5F)
+        ' Evaporative heat loss over the heat that the sweat could carry off.
+        Assert.InRange(env.SweatEfficiency, 0.5F, 0.52F)
     End Sub
 
     <Fact>
