@@ -34,8 +34,9 @@ Public Class WetBulbCalculator
         temp = temp + 273.15            'Converting to Kelvin
         DPTemp = DPTemp + 273.15        'Converting to Kelvin
         ' Chord slope of vapour pressure between dew point and air temperature, in hPa per kelvin,
-        ' weighed against the psychrometric constant.
-        VPrDP = (SatVPr - VPr) / (temp - DPTemp)
+        ' weighed against the psychrometric constant. At saturation the two meet, there is no
+        ' chord, and a slope of 0 starts from the dry bulb, which is then the wet bulb.
+        If DPTemp >= temp Then VPrDP = 0 Else VPrDP = (SatVPr - VPr) / (temp - DPTemp)
         Tw1 = (temp * 0.6439204 + DPTemp * VPrDP) / (0.6439204 + VPrDP)
         'i is the iteration counter
         'convergence criterion is |C| < 1.0e-4
