@@ -412,7 +412,7 @@ Failed:
 
     ''' <summary>
     ''' Iterates a wick balance with convective coefficient 48·Vel^0.6 + 5, using a slope taken from
-    ''' a 1 °C offset. There is no iteration cap: it returns only once |Delta| &lt; 0.1.
+    ''' a 1 °C offset. It returns once |Delta| &lt; 0.1, or -1 after 100 steps without that.
     ''' </summary>
     Public Function fPsyNaturalWBold(ByVal AspiratedWB As Single, ByVal DB As Single, ByVal BaroP As Single, ByVal Vel As Single) As Single
         Dim Deriv_mc_db_iterate_var As Single 'this is the derivative varables for MC/DB
@@ -428,13 +428,15 @@ Failed:
 
         Dim WB_local_var As Single = AspiratedWB
         Dim DBterm As Single, MCterm As Single
+        Dim Iterations As Integer
         Do
             DBterm = (48.0! * Vel ^ 0.6 + 5.0!) * (DB - WB_local_var)
             MCterm = 82050.0! * Vel ^ 0.6 * (fPsyVapPress(WB_local_var, WB_local_var, BaroP) - VP) / BaroP
             Delta = DBterm - MCterm
             WB_local_var = WB_local_var + Delta * Deriv_mc_db_iterate_var / (48.0! * Vel ^ 0.6 + 5.0!)
-        Loop Until Abs(Delta) < 0.1
-        fPsyNaturalWBold = WB_local_var
+            Iterations = Iterations + 1
+        Loop Until Abs(Delta) < 0.1 Or Iterations = 100
+        If Abs(Delta) < 0.1 Then fPsyNaturalWBold = WB_local_var Else fPsyNaturalWBold = -1
     End Function
 
     ''' <summary>
