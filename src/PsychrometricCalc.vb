@@ -924,7 +924,8 @@ Failed:
     ''' <summary>
     ''' Arguments are late-bound: ThisRowValue must expose Row, and RowList, Qty, WB, DB and BaroP
     ''' are read at indexes 1 to NumRows. Qty is always volumetric here. WB0DB1BP2 selects 0 for WB,
-    ''' 1 for DB, 2 for mixed pressure; other values return 99, and a runtime error returns 0.
+    ''' 1 for DB, 2 for mixed pressure; other values return 99, and a runtime error or a mix with no
+    ''' dry air returns -1.
     ''' </summary>
     Public Function fPsyCombineManyAir(ByVal NumRows As Object, ByVal ThisRowValue As Object, ByVal RowList As Object, ByVal Qty As Object, ByVal WB As Object, ByVal DB As Object, ByVal BaroP As Object, ByVal WB0DB1BP2 As Object) As Single
         Dim MoistCont As Single
@@ -997,6 +998,7 @@ Failed:
 
 
         'Getting WB And DB from sh And total moist content
+        If TotalDryAir = 0 Then GoTo Failed
         WBcalc = fPsyWBfromSH(SHtotal / TotalDryAir, BaroPtotal / TotalDryAir, 30.0!)     'Get WB for the combined air streams
         DBcalc = DryBulbFromWetBulbAndMoisture(WBcalc, MoistContTotal / TotalDryAir, BaroPtotal / TotalDryAir, 30.0!)    'Get DB for the combined air streams
 
@@ -1016,6 +1018,7 @@ Failed:
                 Return 99
         End Select
 Failed:
+        fPsyCombineManyAir = -1
     End Function
 
 #End Region
