@@ -481,8 +481,8 @@ Failed:
         ' EffectiveViewFactor is 0.95 × (0.67 × 0.25 + 1.2 × 0.33) ≈ 0.535.
         ViewFactor = 1 / (4 * Cos(SolarAngleToZenith))
         WaterVaporPressureToElevationAboveSeaLevelFlatGradeAdjusted = 0.575 * (fPsyVapPress(AspiratedWB, DB, BaroP) * 10) ^ (1 / 7)
-        ConvectionHeatTransfer = alpha_solar1 * rad2 * (GT + 273.15) ^ 4 + 0.115 * WindSpeed ^ 0.58 * (GT - DB)
-        RadiativeHeatTransfer = WaterVaporPressureToElevationAboveSeaLevelFlatGradeAdjusted * (1 - Aprojected_to_Asphere) * rad2 * (DB + 273.15) ^ 4    ' vapor pressure is in hPa & may not describe total sink area
+        ConvectionHeatTransfer = alpha_solar1 * rad2 * (GT + cAbsZero) ^ 4 + 0.115 * WindSpeed ^ 0.58 * (GT - DB)
+        RadiativeHeatTransfer = WaterVaporPressureToElevationAboveSeaLevelFlatGradeAdjusted * (1 - Aprojected_to_Asphere) * rad2 * (DB + cAbsZero) ^ 4    ' vapor pressure is in hPa & may not describe total sink area
         EffectiveViewFactor = (1 - Emissivity) * (view_factor_diff_solar1 * ViewFactor + (1 + reflectance_factor) * view_factor_diff_solar2)
         fPsySolarIrradianceFromGT = (ConvectionHeatTransfer - RadiativeHeatTransfer) / EffectiveViewFactor
 
