@@ -10,7 +10,7 @@ Friend NotInheritable Class DefineConstants
     Public Const COEF2_WBT As Double = 6106.396
 
     ''' <summary>
-    ''' Matches the literal in WBTCalcu, where pressures are hPa, so its unit is hPa per kelvin.
+    ''' WBTCalcu works in hPa, so its unit is hPa per kelvin.
     ''' </summary>
     Public Const PsychrometricConstant As Double = 0.6439204
 End Class
