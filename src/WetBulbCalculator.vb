@@ -31,31 +31,31 @@ Public Class WetBulbCalculator
         SatVPr = SatVPr * 10              'Converting to millibar (hPa)
         VPr = SatVPr * rh / 100          'Vapor pressure at given Relative Humidity
         ' temp is ByVal, so this Kelvin value stays local.
-        temp = temp + DefineConstants.KELVIN            'Converting to Kelvin
-        DPTemp = DPTemp + DefineConstants.KELVIN        'Converting to Kelvin
+        temp = temp + WetBulbConstants.KELVIN            'Converting to Kelvin
+        DPTemp = DPTemp + WetBulbConstants.KELVIN        'Converting to Kelvin
         ' Chord slope of vapour pressure between dew point and air temperature, in hPa per kelvin,
         ' weighed against the psychrometric constant. At saturation the two meet, there is no
         ' chord, and a slope of 0 starts from the dry bulb, which is then the wet bulb.
         If DPTemp >= temp Then VPrDP = 0 Else VPrDP = (SatVPr - VPr) / (temp - DPTemp)
-        Tw1 = (temp * DefineConstants.PsychrometricConstant + DPTemp * VPrDP) / (DefineConstants.PsychrometricConstant + VPrDP)
+        Tw1 = (temp * WetBulbConstants.PsychrometricConstant + DPTemp * VPrDP) / (WetBulbConstants.PsychrometricConstant + VPrDP)
         'i is the iteration counter
         'convergence criterion is |C| < 1.0e-4
         i = 0
         Do
-            SatVPrTw = satPrCalcu(Tw1 - DefineConstants.KELVIN)    'SatVPrTw is the saturation vapor pressure at the
+            SatVPrTw = satPrCalcu(Tw1 - WetBulbConstants.KELVIN)    'SatVPrTw is the saturation vapor pressure at the
             SatVPrTw = SatVPrTw * 10        'assumed wbt
-            C = DefineConstants.PsychrometricConstant * (temp - Tw1) - (SatVPrTw - VPr)
+            C = WetBulbConstants.PsychrometricConstant * (temp - Tw1) - (SatVPrTw - VPr)
             If C >= 0 Then
                 If C < 0.0001 Then Exit Do
             Else
                 If C > -0.0001 Then Exit Do
             End If
-            df = SatVPrTw * (DefineConstants.COEF1_WBT - DefineConstants.COEF2_WBT / (Tw1 * Tw1)) - DefineConstants.PsychrometricConstant    'df is the derivative of C
+            df = SatVPrTw * (WetBulbConstants.COEF1_WBT - WetBulbConstants.COEF2_WBT / (Tw1 * Tw1)) - WetBulbConstants.PsychrometricConstant    'df is the derivative of C
             Tw1 = Tw1 - C / df
             i = i + 1
             If i > 4 Then Exit Do
         Loop
-        Tw1 = Tw1 - DefineConstants.KELVIN        'Return Tw1 in Celsius
+        Tw1 = Tw1 - WetBulbConstants.KELVIN        'Return Tw1 in Celsius
         WBTCalcu = Tw1
     End Function
     Private Function DPCalcu(ByVal temp As Single, ByVal rh As Single) As Single
@@ -71,7 +71,7 @@ Public Class WetBulbCalculator
         VPr = SatVPr * rh / 100.0                    ' Vapor pressure at given Relative Humidity
         ' Inverse of satPrCalcu: at 100 percent humidity it returns temp. At 0 percent Log gives
         ' -Infinity and the result is -240.97.
-        DPTemp = DefineConstants.VaporPressureCoefficientC / (DefineConstants.VaporPressureCoefficientB / Math.Log(VPr / DefineConstants.VaporPressureBase) - 1)
+        DPTemp = WetBulbConstants.VaporPressureCoefficientC / (WetBulbConstants.VaporPressureCoefficientB / Math.Log(VPr / WetBulbConstants.VaporPressureBase) - 1)
         DPCalcu = DPTemp
     End Function
     Private Function satPrCalcu(ByVal temp As Single) As Single
@@ -79,7 +79,7 @@ Public Class WetBulbCalculator
         'This function determines saturation vapor pressure
         Dim SatVPr As Single
         ' Result in kPa; 20 gives about 2.34.
-        SatVPr = DefineConstants.VaporPressureBase * Math.Exp(DefineConstants.VaporPressureCoefficientB * temp / (DefineConstants.VaporPressureCoefficientC + temp))
+        SatVPr = WetBulbConstants.VaporPressureBase * Math.Exp(WetBulbConstants.VaporPressureCoefficientB * temp / (WetBulbConstants.VaporPressureCoefficientC + temp))
         satPrCalcu = SatVPr
     End Function
 End Class

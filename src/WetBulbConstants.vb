@@ -1,4 +1,4 @@
-Friend NotInheritable Class DefineConstants
+Friend NotInheritable Class WetBulbConstants
     ' Constants for saturation pressure
     Public Const VaporPressureBase As Double = 0.61121
     Public Const VaporPressureCoefficientB As Double = 17.502
