@@ -66,20 +66,17 @@ Public Class WetBulbCalculator
         'Using the ASHRAE saturation temperature function, 
         'Psat=0.61121*exp[17.502*(temp)/(240.97+temp)]
         'We can find the dew point temperature.
-        Dim SatVPr, VPr, DPTemp As Single
+        Dim SatVPr, VPr As Single
         SatVPr = satPrCalcu(temp)
         VPr = SatVPr * rh / 100.0                    ' Vapor pressure at given Relative Humidity
         ' Inverse of satPrCalcu: at 100 percent humidity it returns temp. At 0 percent Log gives
         ' -Infinity and the result is -240.97.
-        DPTemp = WetBulbConstants.VaporPressureCoefficientC / (WetBulbConstants.VaporPressureCoefficientB / Math.Log(VPr / WetBulbConstants.VaporPressureBase) - 1)
-        DPCalcu = DPTemp
+        DPCalcu = WetBulbConstants.VaporPressureCoefficientC / (WetBulbConstants.VaporPressureCoefficientB / Math.Log(VPr / WetBulbConstants.VaporPressureBase) - 1)
     End Function
     Private Function satPrCalcu(ByVal temp As Single) As Single
         'Reference: ASHRAE Fundamentals 1985
         'This function determines saturation vapor pressure
-        Dim SatVPr As Single
         ' Result in kPa; 20 gives about 2.34.
-        SatVPr = WetBulbConstants.VaporPressureBase * Math.Exp(WetBulbConstants.VaporPressureCoefficientB * temp / (WetBulbConstants.VaporPressureCoefficientC + temp))
-        satPrCalcu = SatVPr
+        satPrCalcu = WetBulbConstants.VaporPressureBase * Math.Exp(WetBulbConstants.VaporPressureCoefficientB * temp / (WetBulbConstants.VaporPressureCoefficientC + temp))
     End Function
 End Class
