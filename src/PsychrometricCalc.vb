@@ -68,7 +68,7 @@ Module PsychrometricCalc
     ''' Used as a multiplier on vapor pressure in fPsyMoistCont and fPsyVapPress. Both must use the
     ''' same value.
     ''' </summary>
-    Public Const BypassFactorCorrection As Single = 1.0048    'on 1.004812 Change to 1.0048 to agree with ASHRAE F1-Appendix F (20081022)
+    Public Const EnhancementFactor As Single = 1.0048    'on 1.004812 Change to 1.0048 to agree with ASHRAE F1-Appendix F (20081022)
 
     ''' <summary>
     ''' At t = 20 this gives 2454.8 kJ/kg, close to cLatentHEvapWater.
@@ -135,10 +135,10 @@ Module PsychrometricCalc
 
         Dim p_water_vap As Single = 0.6105 * Exp((17.27 * WB) / (237.3 + WB))      'valid for DB -49 to 126 degC
         ' Saturation moisture content at the wet bulb. The vapor pressure is multiplied by
-        ' BypassFactorCorrection, and fPsyVapPress divides by the same factor, so the two stay
+        ' EnhancementFactor, and fPsyVapPress divides by the same factor, so the two stay
         ' exact inverses only while both use it. At WB = 20 and 101.325 kPa the pressure above is
         ' about 2.337 kPa, and this gives about 0.0148 kg/kg.
-        Dim MoistContSat As Single = 0.621962! * (BypassFactorCorrection * p_water_vap / (BaroP - BypassFactorCorrection * p_water_vap))
+        Dim MoistContSat As Single = 0.621962! * (EnhancementFactor * p_water_vap / (BaroP - EnhancementFactor * p_water_vap))
         ' Adiabatic-saturation balance solved for the moisture content at DB. When WB = DB the
         ' dry-air difference is zero and the vapor terms cancel, so the result equals
         ' MoistContSat. For WB below DB the result is smaller.
@@ -150,7 +150,7 @@ Module PsychrometricCalc
         MoistCont = fPsyMoistCont(WB, DB, BaroP)
         ' Inverse of the relation at fPsyMoistCont's MoistContSat line. The result is in BaroP's
         ' units.
-        fPsyVapPress = MoistCont * BaroP / (BypassFactorCorrection * (0.621962! + MoistCont))   'Page 26 ASHRAE F1
+        fPsyVapPress = MoistCont * BaroP / (EnhancementFactor * (0.621962! + MoistCont))   'Page 26 ASHRAE F1
     End Function
 
     Public Function fPsySpecificVol(ByVal WB As Single, ByVal DB As Single, ByVal BaroP As Single) As Single
