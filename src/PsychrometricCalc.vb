@@ -467,7 +467,7 @@ Failed:
         'SolarAngleToZenith: The angle between the direct solar radiation and the zenith of the sphere in Rads (directly overhead = PiValue / 2)
         Dim view_factor_diff_solar1 As Object = 0.67
         Dim view_factor_diff_solar2 As Object = 0.33
-        Dim rad2 As Object = 0.0000000567              'stephan-boltzmann constant
+        Dim StefanBoltzmann As Object = 0.0000000567   'stephan-boltzmann constant
         Dim reflectance_factor As Object = 0.2         'reflectance_factor
         Dim Aprojected_to_Asphere As Object = 0.05     'Aprojected_to_Asphere, for low wind speed
         Dim Emissivity As Object = 0.05                'this was called AlphaGlobe; for low wind speed
@@ -475,14 +475,14 @@ Failed:
         Dim ConvectionHeatTransfer As Object
         Dim RadiativeHeatTransfer As Object
         Dim EffectiveViewFactor As Object
-        Dim WaterVaporPressureToElevationAboveSeaLevelFlatGradeAdjusted As Object
+        Dim SkyEmissivity As Object
         Dim ViewFactor As Object
         ' With SolarAngleToZenith = 0, as fPsyNaturalWBfromMET passes, ViewFactor is 0.25 and
         ' EffectiveViewFactor is 0.95 × (0.67 × 0.25 + 1.2 × 0.33) ≈ 0.535.
         ViewFactor = 1 / (4 * Cos(SolarAngleToZenith))
-        WaterVaporPressureToElevationAboveSeaLevelFlatGradeAdjusted = 0.575 * (fPsyVapPress(AspiratedWB, DB, BaroP) * 10) ^ (1 / 7)
-        ConvectionHeatTransfer = alpha_solar1 * rad2 * (GT + cAbsZero) ^ 4 + 0.115 * WindSpeed ^ 0.58 * (GT - DB)
-        RadiativeHeatTransfer = WaterVaporPressureToElevationAboveSeaLevelFlatGradeAdjusted * (1 - Aprojected_to_Asphere) * rad2 * (DB + cAbsZero) ^ 4    ' vapor pressure is in hPa & may not describe total sink area
+        SkyEmissivity = 0.575 * (fPsyVapPress(AspiratedWB, DB, BaroP) * 10) ^ (1 / 7)
+        ConvectionHeatTransfer = alpha_solar1 * StefanBoltzmann * (GT + cAbsZero) ^ 4 + 0.115 * WindSpeed ^ 0.58 * (GT - DB)
+        RadiativeHeatTransfer = SkyEmissivity * (1 - Aprojected_to_Asphere) * StefanBoltzmann * (DB + cAbsZero) ^ 4    ' vapor pressure is in hPa & may not describe total sink area
         EffectiveViewFactor = (1 - Emissivity) * (view_factor_diff_solar1 * ViewFactor + (1 + reflectance_factor) * view_factor_diff_solar2)
         fPsySolarIrradianceFromGT = (ConvectionHeatTransfer - RadiativeHeatTransfer) / EffectiveViewFactor
 
