@@ -415,7 +415,7 @@ Failed:
     ''' a 1 °C offset. It returns once |Delta| &lt; 0.1, or -1 after 100 steps without that.
     ''' </summary>
     Public Function fPsyNaturalWBold(ByVal AspiratedWB As Single, ByVal DB As Single, ByVal BaroP As Single, ByVal Vel As Single) As Single
-        Dim Deriv_mc_db_iterate_var As Single 'this is the derivative varables for MC/DB
+        Dim Deriv As Single 'this is the derivative varables for MC/DB
         Dim Delta As Single
         If Vel < 0.1 Then Vel = 0.1!
         Dim VP As Single = fPsyVapPress(AspiratedWB, DB, BaroP)
@@ -424,19 +424,19 @@ Failed:
         Dim MCterm_RHS As Single = 82050.0! * Vel ^ 0.6 * (fPsyVapPress(AspiratedWB + 1.0!, AspiratedWB + 1.0!, BaroP) - VP) / BaroP
         Dim DBterm_LHS As Single = (48.0! * Vel ^ 0.6 + 5.0!) * (DB - AspiratedWB)
         Dim MCterm_LHS As Single = 82050.0! * Vel ^ 0.6 * (fPsyVapPress(AspiratedWB, AspiratedWB, BaroP) - VP) / BaroP
-        Deriv_mc_db_iterate_var = (DBterm_LHS - DBterm_RHS) / (MCterm_RHS - MCterm_LHS)
+        Deriv = (DBterm_LHS - DBterm_RHS) / (MCterm_RHS - MCterm_LHS)
 
-        Dim WB_local_var As Single = AspiratedWB
+        Dim WBiterate As Single = AspiratedWB
         Dim DBterm As Single, MCterm As Single
         Dim Iterations As Integer
         Do
-            DBterm = (48.0! * Vel ^ 0.6 + 5.0!) * (DB - WB_local_var)
-            MCterm = 82050.0! * Vel ^ 0.6 * (fPsyVapPress(WB_local_var, WB_local_var, BaroP) - VP) / BaroP
+            DBterm = (48.0! * Vel ^ 0.6 + 5.0!) * (DB - WBiterate)
+            MCterm = 82050.0! * Vel ^ 0.6 * (fPsyVapPress(WBiterate, WBiterate, BaroP) - VP) / BaroP
             Delta = DBterm - MCterm
-            WB_local_var = WB_local_var + Delta * Deriv_mc_db_iterate_var / (48.0! * Vel ^ 0.6 + 5.0!)
+            WBiterate = WBiterate + Delta * Deriv / (48.0! * Vel ^ 0.6 + 5.0!)
             Iterations = Iterations + 1
         Loop Until Abs(Delta) < 0.1 Or Iterations = 100
-        If Abs(Delta) < 0.1 Then fPsyNaturalWBold = WB_local_var Else fPsyNaturalWBold = -1
+        If Abs(Delta) < 0.1 Then fPsyNaturalWBold = WBiterate Else fPsyNaturalWBold = -1
     End Function
 
     ''' <summary>
