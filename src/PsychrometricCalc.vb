@@ -566,9 +566,9 @@ Failed:
         Dim hc As Single
         ' Air density is fixed at 1.2 here, so the rho/1.2 factor used in fPsyNaturalWB equals 1.
         hc = Math.Max(cAdibaticCoeffDryAir * Abs(MRT - DB) ^ (1 / 3), 0.2 * (67000 * WindSpeed * 0.004! * 1.2! / 1.2) ^ 0.6 * 0.028! / 0.004!)
-        Dim vabp As Single = 1.7236799010333925E-07 * ((MRT + DB) / 2 + 273.15!) ^ 3
+        Dim hr As Single = 1.7236799010333925E-07 * ((MRT + DB) / 2 + 273.15!) ^ 3
         ' The result lies between DB and MRT; the larger hc is, the closer it sits to DB.
-        fPsyDBwithRadLoad = DB + 1 / (1 + hc / (0.76! * vabp)) * (MRT - DB)
+        fPsyDBwithRadLoad = DB + 1 / (1 + hc / (0.76! * hr)) * (MRT - DB)
     End Function
     Private Function fRH(ByVal WB As Single, ByVal DB As Single, ByVal BaroP As Single, ByVal RH As Single) As Single
         fRH = RelativeHumidity(WB, DB, BaroP) - RH
