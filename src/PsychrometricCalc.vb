@@ -1004,10 +1004,8 @@ Failed:
 
         BaroPtotal = BaroPtotal / TotalDryAir
 
-        Dim GrabVar As Object
-        GrabVar = WB0DB1BP2
 
-        Select Case GrabVar
+        Select Case WB0DB1BP2
             Case 0
                 Return WBcalc
             Case 1
