@@ -744,8 +744,7 @@ Failed:
     End Function
 
     ''' <summary>
-    ''' WBTemp and WBTempOld hold dry-bulb estimates here. The start is 5 above WB because the dry
-    ''' bulb is never below the wet bulb.
+    ''' The start is 5 above WB because the dry bulb is never below the wet bulb.
     ''' </summary>
     Public Function DryBulbFromWetBulbAndMoistureNew(ByVal WB As Single, ByVal MC As Single, ByVal BaroP As Single) As Single
         'Given WB, MC & BaroP, Return DB
@@ -753,38 +752,38 @@ Failed:
         Dim Fest As Single
         Dim M As Single
         Dim FirstDeriv As Single
-        Dim WBTemp As Single
-        Dim WBTempOld As Single
+        Dim DBTemp As Single
+        Dim DBTempOld As Single
 
         Dim cTolerance As Single = 0.000001!        'User Must optimize for speed, accuracy and convergence failure
         Dim cMinDelta As Single = 0.01!
         Const cMaxIterations As Integer = 1000           'Allowed number of iterations
-        WBTemp = WB + 5           'Make initial guess
-        'Make the derivative of WB (DeltaTemp) non-zero
-        If WBTemp = 0.0# Then
+        DBTemp = WB + 5           'Make initial guess
+        'Make the derivative of DB (DeltaTemp) non-zero
+        If DBTemp = 0.0# Then
             DeltaTemp = 0.0001!
         Else
-            DeltaTemp = 0.0001 * WBTemp
+            DeltaTemp = 0.0001 * DBTemp
         End If
         M = 1.0!     'number of iterations
         'Numerically solve for the first derivative
-        WBTempOld = WBTemp            'you need the old value to begin the numerical derivative
-        FirstDeriv = (fMCerror(WBTempOld + DeltaTemp, WB, MC, BaroP) - fMCerror(WBTempOld, WB, MC, BaroP)) / DeltaTemp
+        DBTempOld = DBTemp            'you need the old value to begin the numerical derivative
+        FirstDeriv = (fMCerror(DBTempOld + DeltaTemp, WB, MC, BaroP) - fMCerror(DBTempOld, WB, MC, BaroP)) / DeltaTemp
         Do
-            Fest = fMCerror(WBTemp, WB, MC, BaroP)                     'Calculate the new  status of the test function
+            Fest = fMCerror(DBTemp, WB, MC, BaroP)                     'Calculate the new  status of the test function
             'Set the old T value to the current value
-            WBTempOld = WBTemp
-            WBTemp = WBTempOld - Fest / FirstDeriv         'Calculate a new T value
-            DeltaTemp = WBTempOld - WBTemp
+            DBTempOld = DBTemp
+            DBTemp = DBTempOld - Fest / FirstDeriv         'Calculate a new T value
+            DeltaTemp = DBTempOld - DBTemp
             If DeltaTemp = 0.0# Then
                 Exit Do
             End If
-            FirstDeriv = (fMCerror(WBTemp + DeltaTemp, WB, MC, BaroP) - fMCerror(WBTemp, WB, MC, BaroP)) / DeltaTemp    'Calculate the first derivative
+            FirstDeriv = (fMCerror(DBTemp + DeltaTemp, WB, MC, BaroP) - fMCerror(DBTemp, WB, MC, BaroP)) / DeltaTemp    'Calculate the first derivative
             M = M + 1
         Loop Until M = cMaxIterations Or
-            Abs((WBTemp - WBTempOld) / WBTempOld) < cTolerance Or
-            (Abs(WBTemp - WBTempOld) = 0 And Abs(WBTempOld) <> 0 And Abs(DeltaTemp) < cMinDelta)      'Increment the iteration counter and repeat until a solution is found or the max th iterations are executed
-        DryBulbFromWetBulbAndMoistureNew = WBTempOld
+            Abs((DBTemp - DBTempOld) / DBTempOld) < cTolerance Or
+            (Abs(DBTemp - DBTempOld) = 0 And Abs(DBTempOld) <> 0 And Abs(DeltaTemp) < cMinDelta)      'Increment the iteration counter and repeat until a solution is found or the max th iterations are executed
+        DryBulbFromWetBulbAndMoistureNew = DBTempOld
     End Function
 
     ''' <summary>
