@@ -275,7 +275,7 @@ Public Class ThermalEnvironment
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         'Check to see if WB sensible, if not set output PRIVINEX and SR to -1
 
-        Dim err1, Sbar, Emaxnew As Double
+        Dim err1, Tcore, Emaxnew As Double
         ' PRIVINEX and sweat rate become -1, and the other outputs keep their earlier values.
         If WetBulb > DryBulb Then
             m_PRIVINEX = -1.0 : m_SRkghr = -1.0
@@ -312,33 +312,33 @@ Public Class ThermalEnvironment
                 Fpcl = 1.0 / (1.0 + fcl * he * Recl)
                 Emax = Fpcl * fcl * he * (Eskin - Psatskin)
 
-                Dim MetLo, MetHi, MetLocur, MetHicur, TsPrev, TsMid, TsAvg, Ephy, MetSweat As Double
-                ' TsMid is the mean body temperature at a core of 39 (0.1*Ts + 0.9*39), with
-                ' MetHicur the flow there. TsPrev starts at Ts, where core equals skin and the
-                ' flow is 0. MetHi holds a temperature.
-                MetLo = MetRate : MetHi = m_Ts : TsMid = 0.1 * m_Ts + 35.1 : MetHicur = PsychrometricCalc.fPhyConductanceCurve1(TsMid) * (39 - m_Ts)
-                MetLocur = 0.0
-                TsPrev = MetHi
+                Dim QcoreLo, QcoreHi, TsigmaLo, TsigmaHi, TsigmaEst, Qcore, MetSweat As Double
+                ' TsigmaHi is the mean body temperature at a core of 39 (0.1*Ts + 0.9*39), with
+                ' QcoreHi the flow there. TsigmaLo starts at Ts, where core equals skin and the
+                ' flow is 0.
+                TsigmaHi = 0.1 * m_Ts + 35.1 : QcoreHi = PsychrometricCalc.fPhyConductanceCurve1(TsigmaHi) * (39 - m_Ts)
+                QcoreLo = 0.0
+                TsigmaLo = m_Ts
                 Do
                     ' False-position step inside the bracket, repeated until the flow matches
                     ' MetRate within 0.1.
-                    TsAvg = (((MetLo - MetLocur) / (MetHicur - MetLocur)) * (TsMid - TsPrev)) + TsPrev
+                    TsigmaEst = (((MetRate - QcoreLo) / (QcoreHi - QcoreLo)) * (TsigmaHi - TsigmaLo)) + TsigmaLo
                     ' Inverts the 0.9/0.1 weighting: a mean of 36.8 with skin 35 gives core 37.
-                    Sbar = ((TsAvg - (0.1 * m_Ts)) / 0.9)
-                    Ephy = PsychrometricCalc.fPhyConductanceCurve1(TsAvg) * (Sbar - m_Ts)
+                    Tcore = ((TsigmaEst - (0.1 * m_Ts)) / 0.9)
+                    Qcore = PsychrometricCalc.fPhyConductanceCurve1(TsigmaEst) * (Tcore - m_Ts)
 
-                    If Ephy < MetLo Then
-                        TsPrev = TsAvg
-                        MetLocur = Ephy
+                    If Qcore < MetRate Then
+                        TsigmaLo = TsigmaEst
+                        QcoreLo = Qcore
                     Else
-                        TsMid = TsAvg
-                        MetHicur = Ephy
+                        TsigmaHi = TsigmaEst
+                        QcoreHi = Qcore
                     End If
-                Loop Until (Math.Abs(Ephy - MetLo) < 0.1)
+                Loop Until (Math.Abs(Qcore - MetRate) < 0.1)
 
                 ' The clamps below keep SweatRate between 0.6 and MaxSweatRate. The upper clamp
                 ' runs last, so a MaxSweatRate below 0.6 wins.
-                SweatRate = PsychrometricCalc.fPhySweatRateCurve1(TsAvg)
+                SweatRate = PsychrometricCalc.fPhySweatRateCurve1(TsigmaEst)
 
                 'prevent zero sweat rate
                 If SweatRate < 0.6 Then : SweatRate = 0.6 : End If
@@ -375,7 +375,7 @@ Public Class ThermalEnvironment
             Loop Until (err1 < 0.1)
 
             m_SRkghr = CSng(SweatRate)     ' sweat rate
-            m_Tc = CSng(Sbar)     ' core temperature
+            m_Tc = CSng(Tcore)     ' core temperature
             pAir = Psatskin     ' ambient vapour pressure, read by fQbalError
 
             m_SweatEfficiency = CSng(Emaxnew * PsychrometricCalc.cStdSurfArea / (2.43E+6 * (SweatRate / 3600.0)))
