@@ -127,7 +127,7 @@ Public Class ThermalEnvironment
                 m_MRT = m_DB
                 m_GT = m_DB
             ElseIf (m_MRT = 0.0F) Then
-                m_MRT = CSng((((m_GT + 273.15) ^ 4 + (1.1E+8 * m_WS ^ 0.6 * (m_GT - m_DB)) / (0.95 * 0.15 ^ 0.4)) ^ 0.25) - 273.15)
+                m_MRT = CSng((((m_GT + PsychrometricCalc.cAbsZero) ^ 4 + (1.1E+8 * m_WS ^ 0.6 * (m_GT - m_DB)) / (0.95 * 0.15 ^ 0.4)) ^ 0.25) - PsychrometricCalc.cAbsZero)
             End If
             MRT = m_MRT
         End Get
@@ -284,7 +284,7 @@ Public Class ThermalEnvironment
             If (m_GT = 0.0F And m_MRT = 0.0F) Then
                 m_MRT = m_DB
             ElseIf (m_MRT = 0.0F) Then
-                m_MRT = CSng((((m_GT + 273.15) ^ 4 + (1.1E+8 * m_WS ^ 0.6 * (m_GT - m_DB)) / (0.95 * 0.15 ^ 0.4)) ^ 0.25) - 273.15)
+                m_MRT = CSng((((m_GT + PsychrometricCalc.cAbsZero) ^ 4 + (1.1E+8 * m_WS ^ 0.6 * (m_GT - m_DB)) / (0.95 * 0.15 ^ 0.4)) ^ 0.25) - PsychrometricCalc.cAbsZero)
             End If
             ' metabolic rate
             MetRate = 25 * (36 - m_WB)
@@ -346,7 +346,7 @@ Public Class ThermalEnvironment
                 ' maximum sweat rate
                 If SweatRate > MaxSweatRate Then : SweatRate = MaxSweatRate : End If
                 ' A sweat rate of 1.2 gives 2430*1.2/3.6/1.8 = 450.
-                MetSweat = 2430 * SweatRate / 3.6 / 1.8
+                MetSweat = 2430 * SweatRate / 3.6 / PsychrometricCalc.cStdSurfArea
 
                 'Boomerang-shaped relationship between sweating rate and evaporative heat loss
                 'See Kenney and Munce, 2003
