@@ -247,7 +247,7 @@ Public Class ThermalEnvironment
         meanBodyTemp = fTsigma(m_Tc, aTs)
 
         Qcoretoskin = PsychrometricCalc.fPhyConductanceCurve(meanBodyTemp) * (m_Tc - aTs)
-        Psatskin = PsychrometricCalc.fPsyVapPress(aTs, aTs, CSng(Baro))
+        Psatskin = PsychrometricCalc.fPsyVapPress(aTs, aTs, Baro)
 
         ' Reading MRT can derive and cache m_MRT as a side effect.
         hr = (4.61 * Posture * (1.0 + ((MRT + aTs) / 546.3)) ^ 3)
