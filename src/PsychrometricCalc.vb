@@ -187,7 +187,6 @@ Module PsychrometricCalc
 
     Public Function fPsySpecificEntropy(ByVal WB As Single, ByVal DB As Single, ByVal BaroP As Single) As Single
         'Specific entropy (J/kgK)
-        Dim H_dryair As Single
         Dim H_watervap As Single          'enthalpy of vapor
         Dim SpecEnt_air As Single         'specific entropy of dry air
         Dim TK As Single                  'abs temperature in K
@@ -196,10 +195,10 @@ Module PsychrometricCalc
         Spec_H_watervap = fEnthalpyWaterVapAtDB(WB, DB, BaroP) / TK
         ' These log terms are zero at 0 °C and 101.325 kPa. BaroP must be positive.
         H_watervap = 4.187 * Log(TK / cAbsZero) - 0.4615 * Log((BaroP) / cStdAtmosphericP)
-        H_dryair = 1.005 * Log(TK / cAbsZero) - 0.287035 * Log(BaroP / cStdAtmosphericP)
+        SpecEnt_air = 1.005 * Log(TK / cAbsZero) - 0.287035 * Log(BaroP / cStdAtmosphericP)
         Dim sum_H_overTK As Single = H_watervap + Spec_H_watervap
         Dim MC As Single = fPsyMoistCont(WB, DB, BaroP)
-        fPsySpecificEntropy = H_dryair + MC * (sum_H_overTK)
+        fPsySpecificEntropy = SpecEnt_air + MC * (sum_H_overTK)
     End Function
 
     ''' <summary>
