@@ -1002,7 +1002,6 @@ Failed:
 
         BaroPtotal = BaroPtotal / TotalDryAir
 
-
         Select Case WB0DB1BP2
             Case 0
                 Return WBcalc
